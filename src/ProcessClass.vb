@@ -376,7 +376,7 @@ Public Class ProcessClass
 
     End Function
 
-    Private Function Base64EnCode(ByVal csData) As String
+    Private Function Base64EnCode(ByVal csData As String) As String
         Dim objEncoding As Encoding
         Dim bytes() As Byte
         objEncoding = Encoding.GetEncoding("utf-8")
