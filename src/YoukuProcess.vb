@@ -116,15 +116,16 @@ Public Class YoukuProcess
         Dim rgx As Regex
         Dim mc As MatchCollection
         Dim iMax As Integer
+        Dim iPage As Integer
 
         rgx = New Regex("<li><a onclick=""(.+?)href=""(.+?)"" charset=""(.+?)"">(.+?)</a></li>")
         mc = rgx.Matches(csHttpData)
         iMax = 0
         For i As Integer = 0 To mc.Count - 1
-            ' CInt throws InvalidCastException on non-numeric link text, where GetServerListPage
-            ' skips it; returns 0 when no link matches.
-            If CInt(mc(i).Groups(4).Value) > iMax Then
-                iMax = CInt(mc(i).Groups(4).Value)
+            ' Non-numeric link text, such as a next-page link, is skipped as in GetServerListPage;
+            ' returns 0 when no link matches.
+            If Integer.TryParse(mc(i).Groups(4).Value, iPage) AndAlso iPage > iMax Then
+                iMax = iPage
             End If
         Next
         Return iMax

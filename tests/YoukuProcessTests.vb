@@ -14,8 +14,10 @@ Public Class YoukuProcessTests
 
     <Fact>
     Public Sub PageLinksThatAreNotNumbersOrLiePastTheArrayAreSkipped()
+        Dim pager As String = "<li><a onclick=""go()"" href=""/p2"" charset=""x"">2</a></li><li><a onclick=""go()"" href=""/next"" charset=""x"">next</a></li><li><a onclick=""go()"" href=""/p9"" charset=""x"">9</a></li>"
+        Assert.Equal(9, youku.GetMaxPageNumber(pager))
         Dim listing(2) As String
-        Assert.True(youku.GetServerListPage("<li><a onclick=""go()"" href=""/p2"" charset=""x"">2</a></li><li><a onclick=""go()"" href=""/next"" charset=""x"">next</a></li><li><a onclick=""go()"" href=""/p9"" charset=""x"">9</a></li>", listing))
+        Assert.True(youku.GetServerListPage(pager, listing))
         Assert.Equal({Nothing, Nothing, "/p2"}, listing)
 
         Dim episodes(2) As String
