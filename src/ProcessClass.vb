@@ -49,10 +49,12 @@ Public Class ProcessClass
             objEncoding = System.Text.Encoding.GetEncoding(csCharset)
             req.Timeout = 2000
             req.Headers.Set("Pragma", "no-cache")
-            Dim rsp As System.Net.HttpWebResponse = CType(req.GetResponse(), System.Net.HttpWebResponse)
-            Dim stm As System.IO.Stream = rsp.GetResponseStream()
-            Dim sr As System.IO.StreamReader = New System.IO.StreamReader(stm, objEncoding)
-            csRtn = Replace(Replace(sr.ReadToEnd, Chr(13), ""), Chr(10), "")
+            Using rsp As System.Net.HttpWebResponse = CType(req.GetResponse(), System.Net.HttpWebResponse)
+                Dim stm As System.IO.Stream = rsp.GetResponseStream()
+                Using sr As System.IO.StreamReader = New System.IO.StreamReader(stm, objEncoding)
+                    csRtn = Replace(Replace(sr.ReadToEnd, Chr(13), ""), Chr(10), "")
+                End Using
+            End Using
         Catch ex As Exception
         End Try
         Return csRtn
