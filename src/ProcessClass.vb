@@ -198,7 +198,7 @@ Public Class ProcessClass
         If csHtml = "" Then Exit Sub
         Dim youkuProcess As New YoukuProcess
 
-        ReDim ServerUrl(youkuProcess.GetMaxPageNumber(csHtml))
+        ReDim ServerUrl(Math.Max(1, youkuProcess.GetMaxPageNumber(csHtml)))
         ServerUrl(1) = csRootPath
 
         youkuProcess.GetServerListPage(csHtml, ServerUrl)
