@@ -395,7 +395,7 @@ Public Class ProcessClass
             ElseIf AscW(c(i)) < 127 Then
                 c(i) = ChrW(AscW(c(i)) + 65248)
             End If
-            System.Math.Min(System.Threading.Interlocked.Increment(i), i - 1)
+            i += 1
         End While
 
         Dim rtn As String = New String(c)
