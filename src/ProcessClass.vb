@@ -340,8 +340,6 @@ Public Class ProcessClass
     End Sub
 
     Private Function getXML() As String
-        Dim xmlSlt As Xml.XmlNode
-        xmlSlt = xmlReport.SelectSingleNode("data")
         getXML = xmlReport.OuterXml
     End Function
 
