@@ -170,7 +170,7 @@ Public Class ProcessClass
         csHtml = GetHttpData(csRootPath)
         If csHtml = "" Then Exit Sub
         Dim youkuProcess As New YoukuProcess
-        csRootPath = youkuProcess.ConevrtUrl(csHtml)
+        csRootPath = youkuProcess.ConvertUrl(csHtml)
 
         csHtml = GetHttpData(csRootPath)
         If csHtml = "" Then Exit Sub
@@ -179,7 +179,7 @@ Public Class ProcessClass
         secondServerUrl(1) = csRootPath
         youkuProcess.GetSubListPage(csHtml, secondServerUrl)
 
-        secondVideoCount = youkuProcess.GetSencondVideoCount(csHtml)
+        secondVideoCount = youkuProcess.GetSecondVideoCount(csHtml)
         ReDim secondYoukuList(secondVideoCount)
         For nCounter = 1 To secondVideoCount
             secondYoukuList(nCounter) = New YoukuListObject

@@ -27,7 +27,7 @@ Public Class YoukuProcess
         Return True
     End Function
 
-    Public Function GetPageObject(ByVal csHttpData As String, ByVal iStartAt As Integer, ByRef YokuListObject() As YoukuListObject) As Boolean
+    Public Function GetPageObject(ByVal csHttpData As String, ByVal iStartAt As Integer, ByRef youkuList() As YoukuListObject) As Boolean
         Dim rgx As Regex
         Dim mc, mcTemp As MatchCollection
 
@@ -36,17 +36,17 @@ Public Class YoukuProcess
         If mc.Count = 0 Then Return False
         For i As Integer = 0 To mc.Count - 1
             ' Matches that fall outside the caller's pre-sized array are skipped, not resized.
-            If i + iStartAt < 0 OrElse i + iStartAt > UBound(YokuListObject) Then Continue For
+            If i + iStartAt < 0 OrElse i + iStartAt > UBound(youkuList) Then Continue For
             rgx = New Regex("title=""(.+?)""", RegexOptions.IgnoreCase)
             mcTemp = rgx.Matches(mc(i).Value)
             ' Each block must hold a title, href and img src, or the (0) index throws.
-            YokuListObject(i + iStartAt).Title = mcTemp(0).Groups(1).Value
+            youkuList(i + iStartAt).Title = mcTemp(0).Groups(1).Value
 
             mcTemp = Regex.Matches(mc(i).Value, "href=""(.+?)""")
-            YokuListObject(i + iStartAt).UrlPath = mcTemp(0).Groups(1).Value
+            youkuList(i + iStartAt).UrlPath = mcTemp(0).Groups(1).Value
 
             mcTemp = Regex.Matches(mc(i).Value, "<img src=""(.+?)""")
-            YokuListObject(i + iStartAt).PicPath = mcTemp(0).Groups(1).Value
+            youkuList(i + iStartAt).PicPath = mcTemp(0).Groups(1).Value
         Next
         Return True
     End Function
@@ -81,7 +81,7 @@ Public Class YoukuProcess
         Return True
     End Function
 
-    Public Function GetSecondPageObject(ByVal csHttpData As String, ByVal iStartAt As Integer, ByRef YokuListObject() As YoukuListObject) As Boolean
+    Public Function GetSecondPageObject(ByVal csHttpData As String, ByVal iStartAt As Integer, ByRef youkuList() As YoukuListObject) As Boolean
         Dim rgx As Regex
         Dim mc As MatchCollection
         Dim csTemp As String
@@ -100,10 +100,10 @@ Public Class YoukuProcess
         End If
 
         For i As Integer = 0 To mc.Count - 1
-            If i + iStartAt < 0 OrElse i + iStartAt > UBound(YokuListObject) Then Continue For
-            YokuListObject(i + iStartAt).Title = mc(i).Groups(6).Value
-            YokuListObject(i + iStartAt).UrlPath = mc(i).Groups(2).Value
-            YokuListObject(i + iStartAt).PicPath = mc(i).Groups(4).Value
+            If i + iStartAt < 0 OrElse i + iStartAt > UBound(youkuList) Then Continue For
+            youkuList(i + iStartAt).Title = mc(i).Groups(6).Value
+            youkuList(i + iStartAt).UrlPath = mc(i).Groups(2).Value
+            youkuList(i + iStartAt).PicPath = mc(i).Groups(4).Value
         Next
         Return True
     End Function
@@ -134,7 +134,7 @@ Public Class YoukuProcess
     Public Function GetSecondMaxPageNumber(ByVal csHttpData As String) As Integer
         Dim iMax As Integer
 
-        iMax = GetSencondVideoCount(csHttpData)
+        iMax = GetSecondVideoCount(csHttpData)
         ' The count divides as Double, so a partial page still counts: 95 videos at a page size of
         ' 20 gives Ceiling(4.75) = 5.
         iMax = CInt(Math.Ceiling(iMax / Common.iYouKuSecondPageSize))
@@ -142,7 +142,7 @@ Public Class YoukuProcess
         Return iMax
     End Function
 
-    Public Function GetSencondVideoCount(ByVal csHttpData As String) As Integer
+    Public Function GetSecondVideoCount(ByVal csHttpData As String) As Integer
         Dim rgx As Regex
         Dim mc As MatchCollection
 
@@ -173,7 +173,7 @@ Public Class YoukuProcess
 
 #End Region
 
-    Public Function ConevrtUrl(ByVal csHttpData As String) As String
+    Public Function ConvertUrl(ByVal csHttpData As String) As String
         Dim rgx As Regex
         Dim mc As MatchCollection
 
@@ -184,16 +184,16 @@ Public Class YoukuProcess
         Return mc(0).Groups(1).Value
     End Function
 
-    Public Function GetFilmInfo(ByVal csHttpData As String, ByRef csComent As String, ByRef csPlayerUrl As String) As Boolean
+    Public Function GetFilmInfo(ByVal csHttpData As String, ByRef csComment As String, ByRef csPlayerUrl As String) As Boolean
         Dim rgx As Regex
         Dim mc As MatchCollection
 
         rgx = New Regex("<meta name=""description"" content=""(.+?)"" />")
         mc = rgx.Matches(csHttpData)
-        ' When the player link is missing, False comes back but csComent has already been
+        ' When the player link is missing, False comes back but csComment has already been
         ' overwritten.
         If mc.Count = 0 Then Return False
-        csComent = mc(0).Groups(1).Value
+        csComment = mc(0).Groups(1).Value
 
         rgx = New Regex("id=""link2"" value=""(.+?)"" />")
         mc = rgx.Matches(csHttpData)

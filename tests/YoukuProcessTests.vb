@@ -7,9 +7,9 @@ Public Class YoukuProcessTests
 
     <Fact>
     Public Sub VideoCountComesFromTheCountTextElseTheEntriesElseOnePage()
-        Assert.Equal(45, youku.GetSencondVideoCount("第<span class=""num"">1-20/45</span>条"))
-        Assert.Equal(2, youku.GetSencondVideoCount("<div class=""collgrid4w"">" & Episode & Episode & "</div><!-- .collgrid4w -->"))
-        Assert.Equal(Common.iYouKuSecondPageSize, youku.GetSencondVideoCount("<p>none</p>"))
+        Assert.Equal(45, youku.GetSecondVideoCount("第<span class=""num"">1-20/45</span>条"))
+        Assert.Equal(2, youku.GetSecondVideoCount("<div class=""collgrid4w"">" & Episode & Episode & "</div><!-- .collgrid4w -->"))
+        Assert.Equal(Common.iYouKuSecondPageSize, youku.GetSecondVideoCount("<p>none</p>"))
     End Sub
 
     <Fact>
@@ -27,7 +27,7 @@ Public Class YoukuProcessTests
 
     <Fact>
     Public Sub ShowPageWithoutTheEpisodeListLinkGivesNoUrl()
-        Assert.Equal("", youku.ConevrtUrl("<a charset=""404-01-03"" href=""/list"" target=""_blank"">"))
+        Assert.Equal("", youku.ConvertUrl("<a charset=""404-01-03"" href=""/list"" target=""_blank"">"))
     End Sub
 
     <Fact>
