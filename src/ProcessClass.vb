@@ -229,7 +229,7 @@ Public Class ProcessClass
         Dim nCounter As Integer
         Dim csNextPage As String
         Dim csPreviousPage As String
-        Dim nYouKuPageCount As Integer
+        Dim nEPGPageCount As Integer
         Dim xmlNode As Xml.XmlElement
 
         csPreviousPage = ""
@@ -238,13 +238,13 @@ Public Class ProcessClass
         AddXmlElement("data", Common.xmlTagList.RootTip.ToString, csPath)
 
         xmlNode = AddXmlElement("data", Common.xmlTagList.FilmClassList.ToString, "")
-        nYouKuPageCount = Math.Ceiling(secondVideoCount / Common.iEPGPageSize)
+        nEPGPageCount = Math.Ceiling(secondVideoCount / Common.iEPGPageSize)
         If nPage > 1 Then csPreviousPage = "http://127.0.0.1:" & Common.iListenPort.ToString & "/" & Base64EnCode(Common.ControlList.GetSecondSubList.ToString & vbTab & CStr(nPage - 1) & vbTab & csTitle)
-        If nPage < nYouKuPageCount Then csNextPage = "http://127.0.0.1:" & Common.iListenPort.ToString & "/" & Base64EnCode(Common.ControlList.GetSecondSubList.ToString & vbTab & CStr(nPage + 1) & vbTab & csTitle)
+        If nPage < nEPGPageCount Then csNextPage = "http://127.0.0.1:" & Common.iListenPort.ToString & "/" & Base64EnCode(Common.ControlList.GetSecondSubList.ToString & vbTab & CStr(nPage + 1) & vbTab & csTitle)
 
         AddXmlNodeAttribute(xmlNode, Common.xmlTagList.NextPage.ToString, csNextPage)
         AddXmlNodeAttribute(xmlNode, Common.xmlTagList.PreviousPage.ToString, csPreviousPage)
-        AddXmlNodeAttribute(xmlNode, Common.xmlTagList.PageCount.ToString, nYouKuPageCount.ToString)
+        AddXmlNodeAttribute(xmlNode, Common.xmlTagList.PageCount.ToString, nEPGPageCount.ToString)
         AddXmlNodeAttribute(xmlNode, Common.xmlTagList.CurPage.ToString, nPage.ToString)
 
         For nCounter = 1 To Common.iEPGPageSize
@@ -265,7 +265,7 @@ Public Class ProcessClass
         Dim nCounter As Integer
         Dim csNextPage As String
         Dim csPreviousPage As String
-        Dim nYouKuPageCount As Integer
+        Dim nEPGPageCount As Integer
         Dim xmlNode As Xml.XmlElement
 
         csPreviousPage = ""
@@ -273,13 +273,13 @@ Public Class ProcessClass
         AddXmlElement("data", Common.xmlTagList.RootTip.ToString, "首页>>综艺娱乐>>")
 
         xmlNode = AddXmlElement("data", Common.xmlTagList.FilmClassList.ToString, "")
-        nYouKuPageCount = Math.Ceiling(((UBound(ServerUrl) * Common.iYouKuPageSize) / Common.iEPGPageSize))
+        nEPGPageCount = Math.Ceiling(((UBound(ServerUrl) * Common.iYouKuPageSize) / Common.iEPGPageSize))
         If nPage > 1 Then csPreviousPage = "http://127.0.0.1:" & Common.iListenPort.ToString & "/" & Base64EnCode(Common.ControlList.GetSubList.ToString & vbTab & CStr(nPage - 1))
-        If nPage < nYouKuPageCount Then csNextPage = "http://127.0.0.1:" & Common.iListenPort.ToString & "/" & Base64EnCode(Common.ControlList.GetSubList.ToString & vbTab & CStr(nPage + 1))
+        If nPage < nEPGPageCount Then csNextPage = "http://127.0.0.1:" & Common.iListenPort.ToString & "/" & Base64EnCode(Common.ControlList.GetSubList.ToString & vbTab & CStr(nPage + 1))
 
         AddXmlNodeAttribute(xmlNode, Common.xmlTagList.NextPage.ToString, csNextPage)
         AddXmlNodeAttribute(xmlNode, Common.xmlTagList.PreviousPage.ToString, csPreviousPage)
-        AddXmlNodeAttribute(xmlNode, Common.xmlTagList.PageCount.ToString, nYouKuPageCount.ToString)
+        AddXmlNodeAttribute(xmlNode, Common.xmlTagList.PageCount.ToString, nEPGPageCount.ToString)
         AddXmlNodeAttribute(xmlNode, Common.xmlTagList.CurPage.ToString, nPage.ToString)
 
         For nCounter = 1 To Common.iEPGPageSize
