@@ -58,7 +58,7 @@ Public Module SiteServer
             Case ""
                 Return "<html><body><h1>" & title & "</h1><a charset=""404-01-02"" href=""" & Site & "/show/" & n & "/episodes/1"" target=""_blank"">全部</a></body></html>"
             Case "episodes"
-                Return If(InRange(k, Pages(episodes, EpisodePageSize)), EpisodeList(n, k), Nothing)
+                Return If(InRange(k, Pages(episodes, EpisodePageSize)), EpisodeList(n, k, episodes), Nothing)
             Case Else
                 If Not InRange(k, episodes) Then Return Nothing
                 Return "<html><head><meta name=""description"" content=""" & Description(n, k) & """ />" & vbCrLf &
@@ -78,8 +78,7 @@ Public Module SiteServer
         Return html.Append("</ul></body></html>").ToString()
     End Function
 
-    Private Function EpisodeList(ByVal s As Integer, ByVal n As Integer) As String
-        Dim count As Integer = CInt(shows(s - 1)(1))
+    Private Function EpisodeList(ByVal s As Integer, ByVal n As Integer, ByVal count As Integer) As String
         Dim first As Integer = (n - 1) * EpisodePageSize + 1
         Dim last As Integer = Math.Min(n * EpisodePageSize, count)
         Dim html As New StringBuilder("<html><body><div class=""showList"">第<span class=""num"">" & first & "-" & last & "/" & count & "</span>条" & vbCrLf & "<div class=""collgrid4w"">")
